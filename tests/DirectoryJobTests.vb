@@ -1,0 +1,193 @@
+Imports System.DirectoryServices
+Imports System.IO
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+Public Class DirectoryJobTests
+
+    Private Shared Function Counts(ByVal box As String, ByVal count As String) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{box, count}}
+    End Function
+
+    Private Shared Function Values(ByVal entry As DirectoryEntry, ByVal name As String) As String()
+        Return entry.Properties(name).Cast(Of Object)().Select(Function(v) CStr(v)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub SelectPutsTheChosenUnitIntoTheBox()
+        Using run As New ProgramRun()
+            Dim box As TextBox = ProgramRun.Find(Of TextBox)(run.MainForm, "txtOU")
+            run.Click(run.MainForm, "cmdSelectOU")
+            Dim dialog As Form = run.WaitForForm("frmOuIOV")
+            Dim tree As TreeView = ProgramRun.Find(Of TreeView)(dialog, "tvOU")
+            Dim shown As New List(Of String)
+            dialog.Invoke(New Action(Sub()
+                                         Dim root As TreeNode = tree.Nodes(0)
+                                         shown.Add(dialog.Text)
+                                         shown.Add(root.Text)
+                                         shown.AddRange(root.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text & "/" & String.Join("/", n.Nodes.Cast(Of TreeNode)().Select(Function(c) c.Text))))
+                                         tree.SelectedNode = root.Nodes(1)
+                                     End Sub))
+            Assert.Equal({"Choose Test Data OU choose structure", "DC=example", "CN=Users/", "OU=TestData/OU=Sales"}, shown)
+            run.Click(dialog, "cmdOK")
+            ProgramRun.WaitUntil(Function() box.Text = "TestData")
+
+            ' A double-click chooses too.
+            run.Click(run.MainForm, "cmdSelectOU")
+            dialog = run.WaitForForm("frmOuIOV")
+            tree = ProgramRun.Find(Of TreeView)(dialog, "tvOU")
+            dialog.Invoke(New Action(Sub()
+                                         tree.SelectedNode = tree.Nodes(0).Nodes(1).Nodes(0)
+                                         GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tree, {EventArgs.Empty})
+                                     End Sub))
+            ProgramRun.WaitUntil(Function() box.Text = "Sales")
+
+            ' Cancel leaves the box as it was.
+            run.Click(run.MainForm, "cmdSelectOU")
+            dialog = run.WaitForForm("frmOuIOV")
+            tree = ProgramRun.Find(Of TreeView)(dialog, "tvOU")
+            dialog.Invoke(New Action(Sub() tree.SelectedNode = tree.Nodes(0).Nodes(0)))
+            run.Click(dialog, "cmdAbbrechen")
+            ProgramRun.WaitUntil(Function() Not dialog.Visible)
+            run.Sync()
+            Assert.Equal("Sales", box.Text)
+            Assert.Equal(ProgramRun.Domain & "OU=Sales," & ProgramRun.TestDataOu, DirectCast(box.Tag, DirectoryEntry).Path)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartWithoutOuSaysSelectOuAndCreatesNothing()
+        Using run As New ProgramRun()
+            Dim before As String = File.ReadAllText(run.DirectoryFile)
+            run.Ui(Sub() ProgramRun.Find(Of CheckBox)(run.MainForm, "chkUser").Checked = True)
+            run.Ui(Sub() ProgramRun.Find(Of TextBox)(run.MainForm, "txtNoUser").Text = "1")
+            run.Click(run.MainForm, "cmdStart")
+            Dim message As Form = run.WaitForForm(Nothing)
+            Dim text As Object = message.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(message)
+            message.Invoke(New Action(AddressOf message.Close))
+            Assert.Equal("Select OU", text)
+            Assert.Equal(before, File.ReadAllText(run.DirectoryFile))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CreateUsersMakesMailEnabledUsersInTheOu()
+        Using run As New ProgramRun()
+            run.SelectOu("DC=example", "OU=TestData")
+            run.Start({"chkUser"}, Counts("txtNoUser", "2"))
+            Dim template As New DirectoryEntry(ProgramRun.Domain & "CN=root,CN=Users,DC=example,DC=test")
+            Dim users As List(Of DirectoryEntry) = ProgramRun.Objects("user")
+            Assert.Equal(2, users.Count)
+            Dim directoryText As String = File.ReadAllText(run.DirectoryFile)
+            For Each user As DirectoryEntry In users
+                Dim sam As String = CStr(user.Properties("sAMAccountName").Value)
+                Assert.Equal(sam, user.Properties("givenName").Value & "." & user.Properties("sn").Value)
+                Assert.Matches("^" & Regex.Escape(sam) & "[12]@example\.test$", CStr(user.Properties("userPrincipalName").Value))
+                Assert.Equal(0, CInt(user.Properties("userAccountControl").Value) And 2)
+                Assert.Equal("123qweQWE", user.Properties("userPassword").Value)
+                Assert.Equal(sam, user.Properties("mailNickname").Value)
+                Assert.StartsWith(user.Properties("sn").Value & ", " & user.Properties("givenName").Value & " (from ", CStr(user.Properties("displayName").Value))
+                For Each copied As String In {"msExchHomeServerName", "homeMTA", "homeMDB", "showInAddressBook", "msExchVersion", "msExchRecipientDisplayType", "msExchRecipientTypeDetails", "msExchMobileMailboxFlags"}
+                    Assert.Equal(Values(template, copied), Values(user, copied))
+                Next
+                Assert.Equal("/o=Example Org/ou=First Administrative Group/cn=Recipients/cn=" & sam, user.Properties("legacyExchangeDN").Value)
+                Assert.Equal(sam & "@example.test", user.Properties("mail").Value)
+                Assert.Equal({"SMTP:" & sam & "@example.test", "X400:C=DE;A= ;P=Erste Organisati;O=Exchange;S=" & sam & ";"}, Values(user, "proxyAddresses"))
+                Assert.Matches("^[A-Za-z]+ \d+$", CStr(user.Properties("streetAddress").Value))
+                Assert.Equal("Randomcompany Ltd.", user.Properties("company").Value)
+                Assert.Matches("^\d{5}$", CStr(user.Properties("postalCode").Value))
+                Assert.Equal(16, DirectCast(user.Properties("msExchMailboxGUID").Value, Byte()).Length)
+                ' The template's descriptor, with the ACE for the running account added.
+                Dim descriptor As String = Regex.Match(directoryText, "dn: CN=" & Regex.Escape(sam) & ",[^\n]*\n(?:[^\n]+\n)*?msExchMailboxSecurityDescriptor:: (\S+)").Groups(1).Value
+                Assert.Equal("131073;0;2;0;;;NT AUTHORITY\SELF" & vbLf & "131075;0;2;0;;;" & Environment.UserDomainName & "\" & Environment.UserName & vbLf,
+                             Encoding.UTF8.GetString(Convert.FromBase64String(descriptor)))
+            Next
+            Assert.Equal({"1", "2"}, users.Select(Function(u) CStr(u.Properties("userPrincipalName").Value).Split("@"c)(0).Last().ToString()).OrderBy(Function(i) i))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CreateContactsMakesMailContactsInTheOu()
+        Using run As New ProgramRun()
+            run.SelectOu("DC=example", "OU=TestData")
+            run.Start({"chkContact"}, Counts("txtNoContact", "2"))
+            Dim contacts As List(Of DirectoryEntry) = ProgramRun.Objects("contact")
+            Assert.Equal(2, contacts.Count)
+            For Each contact As DirectoryEntry In contacts
+                Dim nickname As String = CStr(contact.Properties("mailNickname").Value)
+                Assert.Equal(nickname, contact.Properties("givenName").Value & "." & contact.Properties("sn").Value)
+                Assert.Equal("CN=" & nickname, contact.Name)
+                Assert.Equal(nickname & "@TestDomain.Nobody.org", contact.Properties("mail").Value)
+                Assert.Equal("SMTP:" & nickname & "@TestDomain.Nobody.org", contact.Properties("targetAddress").Value)
+                Assert.StartsWith(contact.Properties("sn").Value & ", " & contact.Properties("givenName").Value & " (from ", CStr(contact.Properties("displayName").Value))
+                Assert.Equal("/o=Example Org/ou=First Administrative Group/cn=Recipients/cn=" & nickname, contact.Properties("legacyExchangeDN").Value)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EachRunWritesItsStatusLinesAndSummaryToALog()
+        Using run As New ProgramRun()
+            run.SelectOu("DC=example", "OU=TestData")
+            Dim log As String = run.Start({"chkUser", "chkContact"}, New Dictionary(Of String, String) From {{"txtNoUser", "1"}, {"txtNoContact", "1"}})
+            Assert.Matches("^Log_\d{4}-\d{1,2}-\d{1,2}@\d{1,2}-\d{1,2}-\d{1,2}h\.log$", Path.GetFileName(Directory.GetFiles(ProgramRun.Folder, "Log_*.log").Single()))
+            Assert.Matches("^\[[^\]]+\] Creating User \w+ \w+, ", log)
+            Assert.Matches("\n\[[^\]]+\] Creating Contact \w+ \w+, ", log)
+            Assert.Contains("Summary:" & vbCrLf & "Created User: 1" & vbCrLf & "Created Contacts: 1" & vbCrLf, log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheStatusWindowStopsTheRun()
+        Using run As New ProgramRun()
+            run.SelectOu("DC=example", "OU=TestData")
+            run.Ui(Sub() ProgramRun.Find(Of CheckBox)(run.MainForm, "chkUser").Checked = True)
+            run.Ui(Sub() ProgramRun.Find(Of TextBox)(run.MainForm, "txtNoUser").Text = "500")
+            run.Click(run.MainForm, "cmdStart")
+            Dim status As Form = run.WaitForForm("frmStatus")
+            ProgramRun.WaitUntil(Function() File.ReadAllText(run.DirectoryFile).Contains("," & ProgramRun.TestDataOu & vbLf & "objectClass: top" & vbLf & "objectClass: User"))
+            ' The user being made when the window closes is finished; no other is begun.
+            Dim createdBeforeClose As Integer
+            status.Invoke(New Action(Sub()
+                                         status.Close()
+                                         createdBeforeClose = ProgramRun.Objects("user").Count
+                                     End Sub))
+            ProgramRun.WaitUntil(Function() run.MainForm.Visible)
+            Threading.Thread.Sleep(2000)
+            Dim created As Integer
+            run.Ui(Sub() created = ProgramRun.Objects("user").Count)
+            Assert.InRange(created, createdBeforeClose, createdBeforeClose + 1)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACnThatExistsIsLoggedAsAnErrorAndTheRunGoesOn()
+        Using run As New ProgramRun(ProgramRun.EveryName("contact", ProgramRun.TestDataOu))
+            run.SelectOu("DC=example", "OU=TestData")
+            Dim log As String = run.Start({"chkUser"}, Counts("txtNoUser", "2"))
+            Assert.Equal(2, Regex.Matches(log, "\] Error: The object already exists\.").Count)
+            Assert.Contains("Created User: 0", log)
+            Assert.Empty(ProgramRun.Objects("user"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACountThatIsNoNumberSkipsToTheLog()
+        Using run As New ProgramRun()
+            run.SelectOu("DC=example", "OU=TestData")
+            Dim log As String = run.Start({"chkUser", "chkContact"}, New Dictionary(Of String, String) From {{"txtNoUser", "two"}, {"txtNoContact", "1"}})
+            Assert.Matches("\] Error: .*two", log)
+            Assert.Contains("Created Contacts: 0", log)
+            Assert.Empty(ProgramRun.Objects("contact"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ANameThatTheDirectoryHoldsIsNotDrawn()
+        Using run As New ProgramRun(ProgramRun.EveryName("user", "CN=Users,DC=example,DC=test"))
+            Assert.Null(New nsTDT.csNames()._GetRandomPerson())
+        End Using
+    End Sub
+
+End Class
