@@ -14,15 +14,16 @@ Public Class ProgramRun
     Public Const TestDataOu As String = "OU=TestData,DC=example,DC=test"
     Public ReadOnly DirectoryFile As String
     Public ReadOnly StoreFolder As String
+    Private ReadOnly mWork As String
     Public ReadOnly MainForm As Form
     Private ReadOnly mThread As Thread
     Private ReadOnly mFormsBefore As New List(Of Form)
 
     ''' <param name="extraLdif">Entries put before those of the seeded directory in its copy.</param>
     Public Sub New(Optional ByVal extraLdif As String = "")
-        Dim work As String = Path.Combine(Path.GetTempPath(), "nsTDT-" & Guid.NewGuid().ToString("N"))
-        DirectoryFile = Path.Combine(work, "directory.ldif")
-        StoreFolder = Path.Combine(work, "Store")
+        mWork = Path.Combine(Path.GetTempPath(), "nsTDT-" & Guid.NewGuid().ToString("N"))
+        DirectoryFile = Path.Combine(mWork, "directory.ldif")
+        StoreFolder = Path.Combine(mWork, "Store")
         For Each source As String In Directory.GetFiles(Path.Combine(Folder, "Store"), "*", SearchOption.AllDirectories)
             Dim target As String = StoreFolder & source.Substring(Path.Combine(Folder, "Store").Length)
             Directory.CreateDirectory(Path.GetDirectoryName(target))
@@ -135,6 +136,7 @@ Public Class ProgramRun
         If mThread.IsAlive Then MainForm.BeginInvoke(New Action(AddressOf MainForm.Close))
         ' A run that waits on its thread, as the appointments do, is stopped there.
         If Not mThread.Join(5000) Then mThread.Abort()
+        Directory.Delete(mWork, True)
     End Sub
 
 End Class
