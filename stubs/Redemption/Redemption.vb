@@ -69,6 +69,7 @@ Public Class RDOSession
         mStores.Clear()
     End Sub
 
+    ''' <summary>The open mailbox's calendar, the one default folder that the program asks for.</summary>
     Public Function GetDefaultFolder(ByVal FolderType As RDODefaultFolders) As RDOFolder
         Dim mailbox As RDOStore = mStores.First(Function(s) s.StoreKind = rdoStoreKind.skPrimaryExchangeMailbox)
         Return New RDOFolder(Me, Path.Combine(mailbox.RootFolder.FolderPath, "Calendar"))
