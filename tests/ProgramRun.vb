@@ -114,8 +114,7 @@ Public Class ProgramRun
 
     ''' <summary>The objects of that class right below the test data OU, read from the directory.</summary>
     Public Shared Function Objects(ByVal objectClass As String) As List(Of DirectoryEntry)
-        Dim searcher As New DirectorySearcher(New DirectoryEntry(Domain & TestDataOu), "(objectClass=" & objectClass & ")", Nothing, SearchScope.OneLevel)
-        Return searcher.FindAll().Select(Function(r) r.GetDirectoryEntry()).ToList()
+        Return New DirectoryEntry(Domain & TestDataOu).Children.Cast(Of DirectoryEntry)().Where(Function(e) e.SchemaClassName.Equals(objectClass, StringComparison.OrdinalIgnoreCase)).ToList()
     End Function
 
     ''' <summary>LDIF of a contact, or a user with an account name, for every pair of names in the Names files.</summary>

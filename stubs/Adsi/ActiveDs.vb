@@ -37,7 +37,7 @@ Namespace ActiveDs
     End Interface
 
     ''' <summary>A user bound through GetObject. AccountDisabled is bit 2 of userAccountControl.</summary>
-    Public Class DirectoryObject
+    Friend Class DirectoryObject
         Implements IADs
 
         Private ReadOnly mEntry As DirectoryEntry

@@ -6,8 +6,6 @@ Imports System.Text.RegularExpressions
 Namespace System.DirectoryServices
 
     Public Enum SearchScope
-        Base = 0
-        OneLevel = 1
         Subtree = 2
     End Enum
 
@@ -262,25 +260,14 @@ Namespace System.DirectoryServices
 
         Public Function FindAll() As List(Of SearchResult)
             Dim root As String = mSearchRoot.Dn
-            Return DirectoryFile.Load().Where(Function(e) InScope(e.Dn, root) AndAlso SearchFilter.Matches(Filter, e)) _
+            ' The search root and every entry below it: Subtree is the only scope that the program asks for.
+            Return DirectoryFile.Load().Where(Function(e) (e.Dn.Equals(root, StringComparison.OrdinalIgnoreCase) OrElse e.Dn.EndsWith("," & root, StringComparison.OrdinalIgnoreCase)) AndAlso SearchFilter.Matches(Filter, e)) _
                 .Select(Function(e) New SearchResult(mSearchRoot.Server, e.Dn)).ToList()
         End Function
 
         ''' <summary>The first match, or Nothing.</summary>
         Public Function FindOne() As SearchResult
             Return FindAll().FirstOrDefault()
-        End Function
-
-        Private Function InScope(ByVal dn As String, ByVal root As String) As Boolean
-            Dim comparison As StringComparison = StringComparison.OrdinalIgnoreCase
-            Select Case SearchScope
-                Case SearchScope.Base
-                    Return dn.Equals(root, comparison)
-                Case SearchScope.OneLevel
-                    Return dn.Contains(",") AndAlso DirectoryFile.ParentOf(dn).Equals(root, comparison)
-                Case Else
-                    Return dn.Equals(root, comparison) OrElse dn.EndsWith("," & root, comparison)
-            End Select
         End Function
 
     End Class
