@@ -26,16 +26,7 @@ Namespace System.DirectoryServices
         Public Function Load() As List(Of LdapEntry)
             Dim entries As New List(Of LdapEntry)
             Dim current As LdapEntry = Nothing
-            Dim lines As New List(Of String)
             For Each line As String In File.ReadAllLines(FilePath)
-                ' A line that starts with a space continues the one before.
-                If line.StartsWith(" ") AndAlso lines.Count > 0 Then
-                    lines(lines.Count - 1) &= line.Substring(1)
-                Else
-                    lines.Add(line)
-                End If
-            Next
-            For Each line As String In lines
                 If line.Trim() = "" Then
                     current = Nothing
                 ElseIf Not line.StartsWith("#") Then
