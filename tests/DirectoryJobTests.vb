@@ -19,39 +19,37 @@ Public Class DirectoryJobTests
         Using run As New ProgramRun()
             Dim box As TextBox = ProgramRun.Find(Of TextBox)(run.MainForm, "txtOU")
             run.Click(run.MainForm, "cmdSelectOU")
-            Dim dialog As Form = run.WaitForForm("frmOuIOV")
+            run.WaitForInput()
+            Dim dialog As Form = run.OpenForm("frmOuIOV")
             Dim tree As TreeView = ProgramRun.Find(Of TreeView)(dialog, "tvOU")
-            Dim shown As New List(Of String)
-            dialog.Invoke(New Action(Sub()
-                                         Dim root As TreeNode = tree.Nodes(0)
-                                         shown.Add(dialog.Text)
-                                         shown.Add(root.Text)
-                                         shown.AddRange(root.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text & "/" & String.Join("/", n.Nodes.Cast(Of TreeNode)().Select(Function(c) c.Text))))
-                                         tree.SelectedNode = root.Nodes(1)
-                                     End Sub))
+            Dim shown As List(Of String) = run.Ui(Function()
+                                                      Dim root As TreeNode = tree.Nodes(0)
+                                                      tree.SelectedNode = root.Nodes(1)
+                                                      Return {dialog.Text, root.Text}.Concat(root.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text & "/" & String.Join("/", n.Nodes.Cast(Of TreeNode)().Select(Function(c) c.Text)))).ToList()
+                                                  End Function)
             Assert.Equal({"Choose Test Data OU choose structure", "DC=example", "CN=Users/", "OU=TestData/OU=Sales"}, shown)
             run.Click(dialog, "cmdOK")
-            ProgramRun.WaitUntil(Function() box.Text = "TestData")
+            run.WaitForInput()
+            Assert.Equal("TestData", run.Ui(Function() box.Text))
 
-            ' A double-click chooses too.
+            ' A double-click chooses too; the dialog builds its tree anew each time it opens.
             run.Click(run.MainForm, "cmdSelectOU")
-            dialog = run.WaitForForm("frmOuIOV")
-            tree = ProgramRun.Find(Of TreeView)(dialog, "tvOU")
-            dialog.Invoke(New Action(Sub()
-                                         tree.SelectedNode = tree.Nodes(0).Nodes(1).Nodes(0)
-                                         GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tree, {EventArgs.Empty})
-                                     End Sub))
-            ProgramRun.WaitUntil(Function() box.Text = "Sales")
+            run.WaitForInput()
+            run.Ui(Sub()
+                       tree.SelectedNode = tree.Nodes(0).Nodes(1).Nodes(0)
+                       GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tree, {EventArgs.Empty})
+                   End Sub)
+            run.WaitForInput()
+            Assert.Equal("Sales", run.Ui(Function() box.Text))
 
             ' Cancel leaves the box as it was.
             run.Click(run.MainForm, "cmdSelectOU")
-            dialog = run.WaitForForm("frmOuIOV")
-            tree = ProgramRun.Find(Of TreeView)(dialog, "tvOU")
-            dialog.Invoke(New Action(Sub() tree.SelectedNode = tree.Nodes(0).Nodes(0)))
+            run.WaitForInput()
+            run.Ui(Sub() tree.SelectedNode = tree.Nodes(0).Nodes(0))
             run.Click(dialog, "cmdAbbrechen")
-            ProgramRun.WaitUntil(Function() Not dialog.Visible)
-            run.Sync()
-            Assert.Equal("Sales", box.Text)
+            run.WaitForInput()
+            Assert.False(run.Ui(Function() dialog.Visible))
+            Assert.Equal("Sales", run.Ui(Function() box.Text))
             Assert.Equal(ProgramRun.Domain & "OU=Sales," & ProgramRun.TestDataOu, DirectCast(box.Tag, DirectoryEntry).Path)
         End Using
     End Sub
@@ -63,9 +61,11 @@ Public Class DirectoryJobTests
             run.Ui(Sub() ProgramRun.Find(Of CheckBox)(run.MainForm, "chkUser").Checked = True)
             run.Ui(Sub() ProgramRun.Find(Of TextBox)(run.MainForm, "txtNoUser").Text = "1")
             run.Click(run.MainForm, "cmdStart")
-            Dim message As Form = run.WaitForForm(Nothing)
+            run.WaitForInput()
+            Dim message As Form = run.OpenForm(Nothing)
             Dim text As Object = message.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(message)
-            message.Invoke(New Action(AddressOf message.Close))
+            run.Ui(AddressOf message.Close)
+            run.WaitForInput()
             Assert.Equal("Select OU", text)
             Assert.Equal(before, File.ReadAllText(run.DirectoryFile))
         End Using
@@ -111,9 +111,11 @@ Public Class DirectoryJobTests
     Public Sub CreateContactsMakesMailContactsInTheOu()
         Using run As New ProgramRun()
             run.SelectOu("DC=example", "OU=TestData")
-            run.Start({"chkContact"}, Counts("txtNoContact", "2"))
+            Dim log As String = run.Start({"chkContact"}, Counts("txtNoContact", "2"))
             Dim contacts As List(Of DirectoryEntry) = ProgramRun.Objects("contact")
-            Assert.Equal(2, contacts.Count)
+            ' Contacts have no account name to check, so two of them may draw the same name; the
+            ' second is then logged as existing.
+            Assert.Equal(2, contacts.Count + Regex.Matches(log, "\] Error: The object already exists\.").Count)
             For Each contact As DirectoryEntry In contacts
                 Dim nickname As String = CStr(contact.Properties("mailNickname").Value)
                 Assert.Equal(nickname, contact.Properties("givenName").Value & "." & contact.Properties("sn").Value)
@@ -145,19 +147,17 @@ Public Class DirectoryJobTests
             run.Ui(Sub() ProgramRun.Find(Of CheckBox)(run.MainForm, "chkUser").Checked = True)
             run.Ui(Sub() ProgramRun.Find(Of TextBox)(run.MainForm, "txtNoUser").Text = "500")
             run.Click(run.MainForm, "cmdStart")
-            Dim status As Form = run.WaitForForm("frmStatus")
             ProgramRun.WaitUntil(Function() File.ReadAllText(run.DirectoryFile).Contains("," & ProgramRun.TestDataOu & vbLf & "objectClass: top" & vbLf & "objectClass: User"))
-            ' The user being made when the window closes is finished; no other is begun.
-            Dim createdBeforeClose As Integer
-            status.Invoke(New Action(Sub()
-                                         status.Close()
-                                         createdBeforeClose = ProgramRun.Objects("user").Count
-                                     End Sub))
-            ProgramRun.WaitUntil(Function() run.MainForm.Visible)
-            Threading.Thread.Sleep(2000)
-            Dim created As Integer
-            run.Ui(Sub() created = ProgramRun.Objects("user").Count)
-            Assert.InRange(created, createdBeforeClose, createdBeforeClose + 1)
+            ' The window closes in the run's DoEvents before its next user. That user is finished;
+            ' no other is begun.
+            Dim status As Form = run.OpenForm("frmStatus")
+            Dim createdBeforeClose As Integer = run.Ui(Function()
+                                                           status.Close()
+                                                           Return ProgramRun.Objects("user").Count
+                                                       End Function)
+            run.WaitForInput()
+            Assert.True(run.Ui(Function() run.MainForm.Visible))
+            Assert.Equal(createdBeforeClose + 1, ProgramRun.Objects("user").Count)
         End Using
     End Sub
 

@@ -49,8 +49,7 @@ Public Class MailboxJobTests
             Dim first As New Date(Today.Year, Today.Month, 1, 13, 0, 0)
             Dim days As Integer = Date.DaysInMonth(first.Year, first.Month) + Date.DaysInMonth(first.AddMonths(1).Year, first.AddMonths(1).Month) - 1
             Dim calendar As String = Path.Combine(run.StoreFolder, "EX01", "Erika.Muster", "Calendar")
-            ProgramRun.WaitUntil(Function() Directory.Exists(calendar) AndAlso Directory.GetFiles(calendar).Length = days)
-            Threading.Thread.Sleep(500)
+            ProgramRun.WaitUntil(Function() Directory.Exists(calendar) AndAlso Directory.GetFiles(calendar, "*.xml").Length = days)
             Dim appointments As List(Of Dictionary(Of String, String)) = Items(calendar).OrderBy(Function(i) i("PidLidAppointmentStartWhole")).ToList()
             Assert.Equal(days, appointments.Count)
             For day As Integer = 0 To days - 1

@@ -18,6 +18,8 @@ Public Class ProgramRun
     Public ReadOnly MainForm As Form
     Private ReadOnly mThread As Thread
     Private ReadOnly mFormsBefore As New List(Of Form)
+    Private ReadOnly mIdle As New ManualResetEventSlim()
+    Private mArmed As Boolean
 
     ''' <param name="extraLdif">Entries put before those of the seeded directory in its copy.</param>
     Public Sub New(Optional ByVal extraLdif As String = "")
@@ -35,22 +37,48 @@ Public Class ProgramRun
         For Each log As String In Directory.GetFiles(Folder, "Log_*.log")
             File.Delete(log)
         Next
-        mFormsBefore.AddRange(Application.OpenForms.Cast(Of Form)())
+        ' The program adds its windows to OpenForms under this lock.
+        SyncLock Application.OpenForms
+            mFormsBefore.AddRange(Application.OpenForms.Cast(Of Form)())
+        End SyncLock
+        AddHandler Application.Idle, AddressOf OnIdle
         mThread = New Thread(Sub() GetType(nsTDT.frmMain).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {}}))
         mThread.SetApartmentState(ApartmentState.STA)
         mThread.IsBackground = True
         mThread.Start()
-        MainForm = WaitForForm("frmMain")
+        Dim main As Form = Nothing
+        WaitUntil(Function()
+                      SyncLock Application.OpenForms
+                          main = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Name = "frmMain" AndAlso f.IsHandleCreated AndAlso Not mFormsBefore.Contains(f))
+                      End SyncLock
+                      Return main IsNot Nothing
+                  End Function)
+        MainForm = main
+        WaitForInput()
     End Sub
 
-    ''' <summary>The open window of this run of that name (any name: Nothing), once it is shown.</summary>
-    Public Function WaitForForm(ByVal name As String) As Form
-        For attempt As Integer = 1 To 600
-            Dim found As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) (name Is Nothing OrElse f.Name = name) AndAlso f.Visible AndAlso Not mFormsBefore.Contains(f) AndAlso f IsNot MainForm)
-            If found IsNot Nothing Then Return found
-            Thread.Sleep(100)
-        Next
-        Throw New TimeoutException("No window " & name)
+    ''' <summary>On the program's thread, when its message loop or a modal window's has nothing left to do.</summary>
+    Private Sub OnIdle(ByVal sender As Object, ByVal e As EventArgs)
+        If mArmed Then
+            mArmed = False
+            mIdle.Set()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Waits until the program waits for the user: all that was posted to its thread before is done,
+    ''' and its main window, or the modal window open over it, is idle. Not while a handler runs, since
+    ''' DoEvents raises no Idle.
+    ''' </summary>
+    Public Sub WaitForInput(Optional ByVal seconds As Integer = 120)
+        mIdle.Reset()
+        MainForm.BeginInvoke(New Action(Sub() mArmed = True))
+        If Not mIdle.Wait(TimeSpan.FromSeconds(seconds)) Then Throw New TimeoutException("The program does not wait for input.")
+    End Sub
+
+    ''' <summary>The shown window of this run of that name (any name: Nothing) but the main one.</summary>
+    Public Function OpenForm(ByVal name As String) As Form
+        Return Ui(Function() Application.OpenForms.Cast(Of Form)().Single(Function(f) (name Is Nothing OrElse f.Name = name) AndAlso f.Visible AndAlso Not mFormsBefore.Contains(f) AndAlso f IsNot MainForm))
     End Function
 
     Public Shared Sub WaitUntil(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 60)
@@ -70,32 +98,32 @@ Public Class ProgramRun
         MainForm.Invoke(action)
     End Sub
 
+    Public Function Ui(Of T)(ByVal getter As Func(Of T)) As T
+        Return DirectCast(MainForm.Invoke(getter), T)
+    End Function
+
     Public Sub Click(ByVal form As Form, ByVal name As String)
-        form.BeginInvoke(New Action(Sub() Find(Of Button)(form, name).PerformClick()))
+        MainForm.BeginInvoke(New Action(Sub() Find(Of Button)(form, name).PerformClick()))
     End Sub
 
     ''' <summary>Select, then the node at that path of names in the tree, then OK.</summary>
     Public Sub SelectOu(ParamArray ByVal names As String())
         Click(MainForm, "cmdSelectOU")
-        Dim dialog As Form = WaitForForm("frmOuIOV")
-        dialog.Invoke(New Action(Sub()
-                                     Dim tree As TreeView = Find(Of TreeView)(dialog, "tvOU")
-                                     Dim nodes As TreeNodeCollection = tree.Nodes
-                                     For Each name As String In names
-                                         tree.SelectedNode = nodes.Cast(Of TreeNode)().First(Function(n) n.Text = name)
-                                         nodes = tree.SelectedNode.Nodes
-                                     Next
-                                 End Sub))
+        WaitForInput()
+        Dim dialog As Form = OpenForm("frmOuIOV")
+        Ui(Sub()
+               Dim tree As TreeView = Find(Of TreeView)(dialog, "tvOU")
+               Dim nodes As TreeNodeCollection = tree.Nodes
+               For Each name As String In names
+                   tree.SelectedNode = nodes.Cast(Of TreeNode)().First(Function(n) n.Text = name)
+                   nodes = tree.SelectedNode.Nodes
+               Next
+           End Sub)
         Click(dialog, "cmdOK")
-        WaitUntil(Function() Find(Of TextBox)(MainForm, "txtOU").Text = names.Last().Split("="c)(1))
+        WaitForInput()
     End Sub
 
-    ''' <summary>Waits until the program's thread has done what it was doing.</summary>
-    Public Sub Sync()
-        MainForm.Invoke(New Action(Sub() Return))
-    End Sub
-
-    ''' <summary>Ticks the job boxes, fills the count boxes by name and presses Start; waits for the log.</summary>
+    ''' <summary>Ticks the job boxes, fills the count boxes by name and presses Start; waits for the run to end and returns its log.</summary>
     Public Function Start(ByVal checks As String(), Optional ByVal counts As Dictionary(Of String, String) = Nothing) As String
         Ui(Sub()
                For Each check As String In checks
@@ -108,8 +136,8 @@ Public Class ProgramRun
                End If
            End Sub)
         Click(MainForm, "cmdStart")
-        WaitUntil(Function() Directory.GetFiles(Folder, "Log_*.log").Length > 0 AndAlso MainForm.Visible, 120)
-        Return File.ReadAllText(Directory.GetFiles(Folder, "Log_*.log")(0))
+        WaitForInput()
+        Return File.ReadAllText(Directory.GetFiles(Folder, "Log_*.log").Single())
     End Function
 
     ''' <summary>The objects of that class right below the test data OU, read from the directory.</summary>
@@ -133,8 +161,12 @@ Public Class ProgramRun
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If mThread.IsAlive Then MainForm.BeginInvoke(New Action(AddressOf MainForm.Close))
-        ' A run that waits on its thread, as the appointments do, is stopped there.
+        ' A run that waits on its thread, as the appointments do, is stopped there. The aborted
+        ' thread still runs its Catch blocks, which write to the status window; the next run starts
+        ' only after it has ended, since two threads working on windows at once can stall X.
         If Not mThread.Join(5000) Then mThread.Abort()
+        If Not mThread.Join(60000) Then Throw New TimeoutException("The program's thread does not end.")
+        RemoveHandler Application.Idle, AddressOf OnIdle
         Directory.Delete(mWork, True)
     End Sub
 

@@ -36,7 +36,11 @@ Public Class StartTests
     Public Sub QuitEndsTheProgram()
         Dim program As Process = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(ProgramRun.Folder, "nsTDT.exe") & """") With {.UseShellExecute = False})
         Try
-            Dim window As String = Xdotool("search --sync --onlyvisible --pid " & program.Id & " --name ""LannoTia Test Data Tool""").Split(ChrW(10))(0)
+            Dim window As String = ""
+            ProgramRun.WaitUntil(Function()
+                                     window = Xdotool("search --onlyvisible --pid " & program.Id & " --name ""LannoTia Test Data Tool""").Split(ChrW(10))(0)
+                                     Return window <> ""
+                                 End Function)
             ' The middle of Quit (481,164, 75 by 23 on the 559 by 192 form), scaled as the window is.
             Dim size As String() = Xdotool("getwindowgeometry " & window).Split(" "c).Last().Split("x"c)
             Dim click As String = "mousemove --window " & window & " " & (518 * CInt(size(0)) \ 559) & " " & (175 * CInt(size(1)) \ 192) & " click 1"

@@ -67,7 +67,10 @@ Namespace System.DirectoryServices
                 Next
                 text.AppendLine()
             Next
-            File.WriteAllText(FilePath, text.ToString())
+            ' Written beside the file and renamed over it, so that a reader gets the old or the new
+            ' directory, never a part: Mono empties a file that is opened for writing while it is read.
+            File.WriteAllText(FilePath & ".new", text.ToString())
+            File.Replace(FilePath & ".new", FilePath, Nothing)
         End Sub
 
         Public Function Find(ByVal entries As List(Of LdapEntry), ByVal dn As String) As LdapEntry

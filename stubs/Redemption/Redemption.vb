@@ -207,7 +207,9 @@ Public Class RDOMail
         If mFile Is Nothing Then mFile = Path.Combine(mFolder.FolderPath, Guid.NewGuid().ToString("N") & ".xml")
         Dim item As New XElement("item", mProperties.Select(Function(p) New XElement("property", New XAttribute("name", p.Key),
             If(TypeOf p.Value Is Date, CDate(p.Value).ToString("s"), Convert.ToString(p.Value, Globalization.CultureInfo.InvariantCulture)))))
-        item.Save(mFile)
+        ' Written under another name and renamed, so that a reader never gets a half-written item.
+        item.Save(mFile & ".part")
+        If File.Exists(mFile) Then File.Replace(mFile & ".part", mFile, Nothing) Else File.Move(mFile & ".part", mFile)
     End Sub
 
 End Class
