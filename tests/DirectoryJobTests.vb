@@ -58,9 +58,7 @@ Public Class DirectoryJobTests
     Public Sub StartWithoutOuSaysSelectOuAndCreatesNothing()
         Using run As New ProgramRun()
             Dim before As String = File.ReadAllText(run.DirectoryFile)
-            run.Ui(Sub() ProgramRun.Find(Of CheckBox)(run.MainForm, "chkUser").Checked = True)
-            run.Ui(Sub() ProgramRun.Find(Of TextBox)(run.MainForm, "txtNoUser").Text = "1")
-            run.Click(run.MainForm, "cmdStart")
+            run.PressStart({"chkUser"}, Counts("txtNoUser", "1"))
             run.WaitForInput()
             Dim message As Form = run.OpenForm(Nothing)
             Dim text As Object = message.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(message)
@@ -144,9 +142,7 @@ Public Class DirectoryJobTests
     Public Sub ClosingTheStatusWindowStopsTheRun()
         Using run As New ProgramRun()
             run.SelectOu("DC=example", "OU=TestData")
-            run.Ui(Sub() ProgramRun.Find(Of CheckBox)(run.MainForm, "chkUser").Checked = True)
-            run.Ui(Sub() ProgramRun.Find(Of TextBox)(run.MainForm, "txtNoUser").Text = "500")
-            run.Click(run.MainForm, "cmdStart")
+            run.PressStart({"chkUser"}, Counts("txtNoUser", "500"))
             ProgramRun.WaitUntil(Function() File.ReadAllText(run.DirectoryFile).Contains("," & ProgramRun.TestDataOu & vbLf & "objectClass: top" & vbLf & "objectClass: User"))
             ' The window closes in the run's DoEvents before its next user. That user is finished;
             ' no other is begun.

@@ -42,8 +42,7 @@ Public Class MailboxJobTests
     Public Sub AppointmentsFillTheCalendarOfEveryUserOfTheOu()
         Using run As New ProgramRun()
             run.SelectOu("DC=example", "OU=TestData")
-            run.Ui(Sub() ProgramRun.Find(Of CheckBox)(run.MainForm, "chkAppointMents").Checked = True)
-            run.Click(run.MainForm, "cmdStart")
+            run.PressStart({"chkAppointMents"})
             ' From the 1st of this month to the day before the last day of next month; the program
             ' then waits 16 minutes before it logs off, which this test does not wait for.
             Dim first As New Date(Today.Year, Today.Month, 1, 13, 0, 0)

@@ -70,10 +70,10 @@ Public Class ProgramRun
     ''' and its main window, or the modal window open over it, is idle. Not while a handler runs, since
     ''' DoEvents raises no Idle.
     ''' </summary>
-    Public Sub WaitForInput(Optional ByVal seconds As Integer = 120)
+    Public Sub WaitForInput()
         mIdle.Reset()
         MainForm.BeginInvoke(New Action(Sub() mArmed = True))
-        If Not mIdle.Wait(TimeSpan.FromSeconds(seconds)) Then Throw New TimeoutException("The program does not wait for input.")
+        If Not mIdle.Wait(TimeSpan.FromSeconds(120)) Then Throw New TimeoutException("The program does not wait for input.")
     End Sub
 
     ''' <summary>The shown window of this run of that name (any name: Nothing) but the main one.</summary>
@@ -123,8 +123,8 @@ Public Class ProgramRun
         WaitForInput()
     End Sub
 
-    ''' <summary>Ticks the job boxes, fills the count boxes by name and presses Start; waits for the run to end and returns its log.</summary>
-    Public Function Start(ByVal checks As String(), Optional ByVal counts As Dictionary(Of String, String) = Nothing) As String
+    ''' <summary>Ticks the job boxes, fills the count boxes by name and presses Start.</summary>
+    Public Sub PressStart(ByVal checks As String(), Optional ByVal counts As Dictionary(Of String, String) = Nothing)
         Ui(Sub()
                For Each check As String In checks
                    Find(Of CheckBox)(MainForm, check).Checked = True
@@ -136,6 +136,11 @@ Public Class ProgramRun
                End If
            End Sub)
         Click(MainForm, "cmdStart")
+    End Sub
+
+    ''' <summary>PressStart, then waits for the run to end and returns its log.</summary>
+    Public Function Start(ByVal checks As String(), Optional ByVal counts As Dictionary(Of String, String) = Nothing) As String
+        PressStart(checks, counts)
         WaitForInput()
         Return File.ReadAllText(Directory.GetFiles(Folder, "Log_*.log").Single())
     End Function
