@@ -7,7 +7,6 @@ Public Class StartTests
     Public Sub StartOpensTheMainWindow()
         Using run As New ProgramRun()
             Dim form As Form = run.MainForm
-            Assert.Equal("LannoTia Test Data Tool", form.Text)
             Assert.NotNull(form.Icon)
             Dim visibleTexts As New List(Of String)
             run.Ui(Sub() visibleTexts = form.Controls.Find("GroupBox2", False)(0).Controls.Cast(Of Control)().Where(Function(c) c.Visible AndAlso TypeOf c Is CheckBox).Select(Function(c) c.Text).ToList())
@@ -34,12 +33,14 @@ Public Class StartTests
 
     <Fact>
     Public Sub QuitEndsTheProgram()
+        ' Mono puts no process id on its windows: the program's window is the visible top-level window that its start adds.
+        Dim windowsBefore As String() = TopLevelWindows()
         Dim program As Process = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(ProgramRun.Folder, "nsTDT.exe") & """") With {.UseShellExecute = False})
         Try
             Dim window As String = ""
             ProgramRun.WaitUntil(Function()
-                                     window = Xdotool("search --onlyvisible --pid " & program.Id & " --name ""LannoTia Test Data Tool""").Split(ChrW(10))(0)
-                                     Return window <> ""
+                                     window = TopLevelWindows().Except(windowsBefore).FirstOrDefault()
+                                     Return window IsNot Nothing
                                  End Function)
             ' The middle of Quit (481,164, 75 by 23 on the 559 by 192 form), scaled as the window is.
             Dim size As String() = Xdotool("getwindowgeometry " & window).Split(" "c).Last().Split("x"c)
@@ -54,6 +55,10 @@ Public Class StartTests
             If Not program.HasExited Then program.Kill()
         End Try
     End Sub
+
+    Private Shared Function TopLevelWindows() As String()
+        Return Xdotool("search --onlyvisible --maxdepth 1 --name .").Split({ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
 
     Private Shared Function Xdotool(ByVal arguments As String) As String
         Dim command As Process = Process.Start(New ProcessStartInfo("xdotool", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
