@@ -19,21 +19,22 @@ Public Class csNames
     Private Sub _readFiles(ByVal pstrFileName As String, ByRef List As List(Of String))
         Dim strTest As String = ""
         ' A missing file throws out of the constructor.
-        Dim Datei As New StreamReader(pstrFileName)
-        Do While Not Datei.EndOfStream
-            strTest = Datei.ReadLine
-            ' Blank lines are skipped. The duplicate check runs before trimming, and at most one
-            ' space is removed from each end.
-            If strTest <> "" And Not List.Contains(strTest) Then
-                If strTest.StartsWith(" ") Then
-                    strTest = Microsoft.VisualBasic.Right(strTest, Len(strTest) - 1)
+        Using Datei As New StreamReader(pstrFileName)
+            Do While Not Datei.EndOfStream
+                strTest = Datei.ReadLine
+                ' Blank lines are skipped. The duplicate check runs before trimming, and at most one
+                ' space is removed from each end.
+                If strTest <> "" And Not List.Contains(strTest) Then
+                    If strTest.StartsWith(" ") Then
+                        strTest = Microsoft.VisualBasic.Right(strTest, Len(strTest) - 1)
+                    End If
+                    If strTest.EndsWith(" ") Then
+                        strTest = Microsoft.VisualBasic.Left(strTest, Len(strTest) - 1)
+                    End If
+                    List.Add(strTest)
                 End If
-                If strTest.EndsWith(" ") Then
-                    strTest = Microsoft.VisualBasic.Left(strTest, Len(strTest) - 1)
-                End If
-                List.Add(strTest)
-            End If
-        Loop
+            Loop
+        End Using
     End Sub
 
     Public Function _GetRandomPerson() As csRandomPerson
@@ -46,7 +47,7 @@ Public Class csNames
             ' At most nine attempts. If every candidate already exists, P stays Nothing and
             ' Nothing is returned.
             Do While Weiter And I < 9
-                Dim R As New Random
+                Static R As New Random
                 ' Next's upper bound is exclusive. An empty list makes this index throw, so the
                 ' method returns Nothing.
                 Dim Land As String = mstrCountries(R.Next(0, mstrCountries.Count))

@@ -21,7 +21,7 @@ Public Class frmMain
                 txtOU.Tag = myNewDirEntry
             End If
         Catch ex As Exception
-
+            MsgBox("Error selecting OU: " & ex.Message)
         End Try
 
     End Sub
@@ -32,7 +32,7 @@ Public Class frmMain
 
     Private Sub cmdStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdStart.Click
         ' bCancel is checked between items, so a cancel takes effect only after the current object
-        ' is finished.
+        ' is finished. The remaining steps are then skipped and the log is still written.
         bCancel = False
 
         Dim i As Integer
@@ -146,7 +146,7 @@ Public Class frmMain
 
             Try
                 ' Get all TDT-Groups
-                For Each v As Object In deUser.Properties("showinaddressbook").Value
+                For Each v As Object In deUser.Properties("showinaddressbook")
                     aAddresses.Add(CStr(v))
                 Next
             Catch ex As Exception
@@ -191,7 +191,7 @@ Public Class frmMain
                     For idx As Integer = 1 To CInt(txtNoUser.Text)
 
                         If bCancel Then
-                            Exit Sub
+                            Exit Try
                         End If
 
                         Try
@@ -223,7 +223,7 @@ Public Class frmMain
 
                             iadsDE.AccountDisabled = False
                             ' Enable account ' / add password
-                            iadsDE.SetPassword("123qweQWE")
+                            iadsDE.SetPassword(My.Settings.NewUserPassword)
                             iadsDE.SetInfo()
 
                             myDE.Properties("mailnickname").Value = myPerson.SamAccountName
@@ -289,6 +289,7 @@ Public Class frmMain
                                 Dim emsmFlagsDE As New DirectoryEntry(mbmtPath)
                                 emsmFlagsDE.Properties("msExchMobileMailboxFlags").Value = mbmtFlags
                                 emsmFlagsDE.CommitChanges()
+                                emsmFlagsDE.Dispose()
                             Catch ex As Exception
                             End Try
 
@@ -296,6 +297,7 @@ Public Class frmMain
                                 Dim rcptDisplayTypeDE As New DirectoryEntry(mbmtPath)
                                 rcptDisplayTypeDE.Properties("msExchRecipientDisplayType").Value = rcptDisplayType
                                 rcptDisplayTypeDE.CommitChanges()
+                                rcptDisplayTypeDE.Dispose()
                             Catch ex As Exception
                             End Try
 
@@ -303,12 +305,14 @@ Public Class frmMain
                                 Dim mbmtDetailsDE As New DirectoryEntry(mbmtPath)
                                 mbmtDetailsDE.Properties("msExchRecipientTypeDetails").Value = mbmtDetails
                                 mbmtDetailsDE.CommitChanges()
+                                mbmtDetailsDE.Dispose()
                             Catch ex As Exception
                             End Try
                             Try
                                 Dim mbmtVersionDE As New DirectoryEntry(mbmtPath)
                                 mbmtVersionDE.Properties("msExchVersion").Value = mbmtVersion
                                 mbmtVersionDE.CommitChanges()
+                                mbmtVersionDE.Dispose()
                             Catch ex As Exception
                             End Try
 
@@ -346,7 +350,7 @@ Public Class frmMain
 
                     For Each mySearchResult As SearchResult In mySearcher.FindAll
                         If bCancel Then
-                            Exit Sub
+                            Exit Try
                         End If
 
                         Try
@@ -395,7 +399,7 @@ Public Class frmMain
                                     myItem.Fields("PidTagNormalizedSubject") = "USER-/CN=RECIPIENTS/CN=" & deUser.Properties("mailnickname").Value.ToString.ToUpper
                                     myItem.Save()
                                 Catch ex2 As Exception
-                                    frmStatus.txtStatus.AppendText("[" & Now.ToString & "] Error creating FreeBusy EML File for " & deUser.Name & ": " & ex.Message & vbCrLf)
+                                    frmStatus.txtStatus.AppendText("[" & Now.ToString & "] Error creating FreeBusy EML File for " & deUser.Name & ": " & ex2.Message & vbCrLf)
                                 End Try
 
 
@@ -434,7 +438,7 @@ Public Class frmMain
 
 
                             If bCancel Then
-                                Exit Sub
+                                Exit For
                             End If
                             ' Each user gets a separate session. Errors for one user are swallowed
                             ' and the loop moves on.
@@ -455,7 +459,7 @@ Public Class frmMain
 
                                 For i = 1 To CInt(txtNoContact.Text)
                                     If bCancel Then
-                                        Exit Sub
+                                        Exit Try
                                     End If
 
                                     Try
@@ -499,7 +503,7 @@ Public Class frmMain
                             For i = 1 To CInt(txtNoGroup.Text)
 
                                 If bCancel Then
-                                    Exit Sub
+                                    Exit Try
                                 End If
 
                                 Try
@@ -557,7 +561,7 @@ Public Class frmMain
                             Dim myOE As DirectoryEntry = txtOU.Tag
                             For i = 1 To CInt(txtNoDDL.Text)
                                 If bCancel Then
-                                    Exit Sub
+                                    Exit Try
                                 End If
 
                                 Try
@@ -626,6 +630,7 @@ Public Class frmMain
                                         Dim emsmFlagsDE As New DirectoryEntry(mbmtPath)
                                         emsmFlagsDE.Properties("msExchMobileMailboxFlags").Value = mbmtFlags
                                         emsmFlagsDE.CommitChanges()
+                                        emsmFlagsDE.Dispose()
                                     Catch ex As Exception
                                     End Try
 
@@ -633,6 +638,7 @@ Public Class frmMain
                                         Dim rcptDisplayTypeDE As New DirectoryEntry(mbmtPath)
                                         rcptDisplayTypeDE.Properties("msExchRecipientDisplayType").Value = rcptDisplayType
                                         rcptDisplayTypeDE.CommitChanges()
+                                        rcptDisplayTypeDE.Dispose()
                                     Catch ex As Exception
                                     End Try
 
@@ -640,12 +646,14 @@ Public Class frmMain
                                         Dim mbmtDetailsDE As New DirectoryEntry(mbmtPath)
                                         mbmtDetailsDE.Properties("msExchRecipientTypeDetails").Value = mbmtDetails
                                         mbmtDetailsDE.CommitChanges()
+                                        mbmtDetailsDE.Dispose()
                                     Catch ex As Exception
                                     End Try
                                     Try
                                         Dim mbmtVersionDE As New DirectoryEntry(mbmtPath)
                                         mbmtVersionDE.Properties("msExchVersion").Value = mbmtVersion
                                         mbmtVersionDE.CommitChanges()
+                                        mbmtVersionDE.Dispose()
                                     Catch ex As Exception
                                     End Try
 
@@ -727,9 +735,8 @@ Public Class frmMain
     Private Function _getNo() As String
 
         Dim tmpRandomNo As String = ""
-        Dim tmpRND As Random
+        Static tmpRND As New Random
         Try
-            tmpRND = New Random
             tmpRandomNo = tmpRND.Next(100000, 999999).ToString
         Catch ex As Exception
             ' Nop
@@ -768,7 +775,7 @@ Public Class frmMain
 
         While bBreak = False
 
-            If bCancel Then Exit Sub
+            If bCancel Then Exit While
             Dim tmpBusyStatus As RDOBusyStatus = RDOBusyStatus.olBusy
 
             ' Day 15 matches both of the first two ranges, and the later block wins. So days 0-14
@@ -827,9 +834,13 @@ Public Class frmMain
 
         End While
 
-        ' 960000 ms is 16 minutes of blocking on the calling thread for every user before logoff.
-        ' The appointment loop pays this once per user found.
-        Threading.Thread.Sleep(960000)
+        ' 960000 ms is 16 minutes of waiting for every user before logoff. The appointment loop pays
+        ' this once per user found. The windows stay live meanwhile, and a cancel ends the wait.
+        Dim waitEnd As Date = Now.AddMilliseconds(960000)
+        Do While Now < waitEnd And Not bCancel
+            My.Application.DoEvents()
+            Threading.Thread.Sleep(100)
+        Loop
         mySession.Logoff()
 
 

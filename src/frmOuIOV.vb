@@ -36,6 +36,7 @@ Public Class frmOuIOV
 
         '--TreeNode aufbauen--
         buildNode(de, node)
+        de.Dispose()
     End Sub
 
     ''' <summary>
@@ -52,6 +53,7 @@ Public Class frmOuIOV
 
                 buildNode(deSubSub, newNode)
             End If
+            deSubSub.Dispose()
         Next
     End Sub
     Public Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click

@@ -72,6 +72,7 @@ Module mdlFunctions
     Public Sub propList()
         Dim objUser As DirectoryEntry = getUser("tuser", True)
         Dim p As Object
+        If objUser Is Nothing Then Exit Sub
 
         For Each p In objUser.Properties.PropertyNames
             Debug.Print(p)

@@ -106,6 +106,18 @@ Public Class DirectoryJobTests
     End Sub
 
     <Fact>
+    Public Sub ATemplateWithOneAddressListGivesThatListToNewUsers()
+        Using run As New ProgramRun()
+            File.WriteAllText(run.DirectoryFile, Regex.Replace(File.ReadAllText(run.DirectoryFile), "showInAddressBook: CN=All Users,[^\n]*\n", ""))
+            run.SelectOu("DC=example", "OU=TestData")
+            run.Start({"chkUser"}, Counts("txtNoUser", "1"))
+            Dim template As New DirectoryEntry(ProgramRun.Domain & "CN=root,CN=Users,DC=example,DC=test")
+            Assert.Single(Values(template, "showInAddressBook"))
+            Assert.Equal(Values(template, "showInAddressBook"), Values(ProgramRun.Objects("user").Single(), "showInAddressBook"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CreateContactsMakesMailContactsInTheOu()
         Using run As New ProgramRun()
             run.SelectOu("DC=example", "OU=TestData")
@@ -154,6 +166,8 @@ Public Class DirectoryJobTests
             run.WaitForInput()
             Assert.True(run.Ui(Function() run.MainForm.Visible))
             Assert.Equal(createdBeforeClose + 1, ProgramRun.Objects("user").Count)
+            ' The stopped run still writes its summary.
+            Assert.Contains("Created User: " & (createdBeforeClose + 1) & vbCrLf, File.ReadAllText(Directory.GetFiles(ProgramRun.Folder, "Log_*.log").Single()))
         End Using
     End Sub
 

@@ -44,7 +44,7 @@ Public Class MailboxJobTests
             run.SelectOu("DC=example", "OU=TestData")
             run.PressStart({"chkAppointMents"})
             ' From the 1st of this month to the day before the last day of next month; the program
-            ' then waits 16 minutes before it logs off, which this test does not wait for.
+            ' then waits 16 minutes before it logs off, which closing the status window ends.
             Dim first As New Date(Today.Year, Today.Month, 1, 13, 0, 0)
             Dim days As Integer = Date.DaysInMonth(first.Year, first.Month) + Date.DaysInMonth(first.AddMonths(1).Year, first.AddMonths(1).Month) - 1
             Dim calendar As String = Path.Combine(run.StoreFolder, "EX01", "Erika.Muster", "Calendar")
@@ -62,6 +62,10 @@ Public Class MailboxJobTests
                 Assert.Equal(first.AddDays(day).AddHours(hours).ToString("s"), appointment("PidLidAppointmentStartWhole"))
                 Assert.Equal(status, appointment("PidLidBusyStatus"))
             Next
+            run.MainForm.BeginInvoke(New Action(Sub() run.OpenForm("frmStatus").Close()))
+            run.WaitForInput()
+            Assert.True(run.Ui(Function() run.MainForm.Visible))
+            Assert.Contains("Created Appointments for Users in selected OU: " & days, File.ReadAllText(Directory.GetFiles(ProgramRun.Folder, "Log_*.log").Single()))
         End Using
     End Sub
 

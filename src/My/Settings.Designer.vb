@@ -42,6 +42,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("123qweQWE")>  _
+        Public ReadOnly Property NewUserPassword() As String
+            Get
+                Return CType(Me("NewUserPassword"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
