@@ -167,7 +167,7 @@ Public Class DirectoryJobTests
             Assert.True(run.Ui(Function() run.MainForm.Visible))
             Assert.Equal(createdBeforeClose + 1, ProgramRun.Objects("user").Count)
             ' The stopped run still writes its summary.
-            Assert.Contains("Created User: " & (createdBeforeClose + 1) & vbCrLf, File.ReadAllText(Directory.GetFiles(ProgramRun.Folder, "Log_*.log").Single()))
+            Assert.Contains("Created User: " & (createdBeforeClose + 1) & vbCrLf, ProgramRun.Log())
         End Using
     End Sub
 

@@ -65,7 +65,7 @@ Public Class MailboxJobTests
             run.MainForm.BeginInvoke(New Action(Sub() run.OpenForm("frmStatus").Close()))
             run.WaitForInput()
             Assert.True(run.Ui(Function() run.MainForm.Visible))
-            Assert.Contains("Created Appointments for Users in selected OU: " & days, File.ReadAllText(Directory.GetFiles(ProgramRun.Folder, "Log_*.log").Single()))
+            Assert.Contains("Created Appointments for Users in selected OU: " & days, ProgramRun.Log())
         End Using
     End Sub
 

@@ -142,6 +142,11 @@ Public Class ProgramRun
     Public Function Start(ByVal checks As String(), Optional ByVal counts As Dictionary(Of String, String) = Nothing) As String
         PressStart(checks, counts)
         WaitForInput()
+        Return Log()
+    End Function
+
+    ''' <summary>The one log that the program has written since this run began.</summary>
+    Public Shared Function Log() As String
         Return File.ReadAllText(Directory.GetFiles(Folder, "Log_*.log").Single())
     End Function
 
