@@ -139,8 +139,7 @@ Public Class csRandomPerson
 
     Public ReadOnly Property SamAccountName() As String
         Get
-            Dim Account As String = mGivenName & "." & mSurName
-            Return Account
+            Return mGivenName & "." & mSurName
         End Get
     End Property
 

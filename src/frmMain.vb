@@ -258,9 +258,6 @@ Public Class frmMain
 
                             myDE.CommitChanges()
 
-                            Dim guidMailboxGuid As New Guid
-                            guidMailboxGuid = Guid.NewGuid
-
                             ' The directory stores the mailbox GUID as its 16-byte array.
                             myDE.Properties("msExchMailboxGUID").Value = Guid.NewGuid.ToByteArray
 
@@ -761,9 +758,6 @@ Public Class frmMain
         Dim mySession As New RDOSession()
 
         mySession.LogonExchangeMailbox(deUser.Properties("mailnickname").Value.ToString, myString)
-
-        Dim intTmp As Integer = Now.Month
-        Dim intEndTmp As Integer = Now.AddMonths(1).Month
 
         Dim tmpDateStart As New DateTime(Now.Year, Now.Month, 1, 13, 0, 0, DateTimeKind.Local)
 

@@ -21,8 +21,6 @@ Public Class frmOuIOV
         Me.Cursor = Cursors.Default
     End Sub
     Public Sub setDE(ByVal pstrRootPath As String)
-        Dim adsysinfo As ADSystemInfo = CreateObject("ADSystemInfo")
-
         '--DirectoryEntry-Objekt anlegen--
         Dim de As New DirectoryEntry(pstrRootPath)
         '--TreeView initialisieren--
