@@ -17,21 +17,21 @@ Public Class csNames
     End Sub
 
     Private Sub _readFiles(ByVal pstrFileName As String, ByRef List As List(Of String))
-        Dim strTest As String = ""
+        Dim strLine As String = ""
         ' A missing file throws out of the constructor.
         Using Datei As New StreamReader(pstrFileName)
             Do While Not Datei.EndOfStream
-                strTest = Datei.ReadLine
+                strLine = Datei.ReadLine
                 ' Blank lines are skipped. The duplicate check runs before trimming, and at most one
                 ' space is removed from each end.
-                If strTest <> "" And Not List.Contains(strTest) Then
-                    If strTest.StartsWith(" ") Then
-                        strTest = Microsoft.VisualBasic.Right(strTest, Len(strTest) - 1)
+                If strLine <> "" And Not List.Contains(strLine) Then
+                    If strLine.StartsWith(" ") Then
+                        strLine = Microsoft.VisualBasic.Right(strLine, Len(strLine) - 1)
                     End If
-                    If strTest.EndsWith(" ") Then
-                        strTest = Microsoft.VisualBasic.Left(strTest, Len(strTest) - 1)
+                    If strLine.EndsWith(" ") Then
+                        strLine = Microsoft.VisualBasic.Left(strLine, Len(strLine) - 1)
                     End If
-                    List.Add(strTest)
+                    List.Add(strLine)
                 End If
             Loop
         End Using
@@ -69,7 +69,7 @@ Public Class csNames
     End Function
 
     Private Function _Exists(ByVal Person As csRandomPerson) As Boolean
-        Dim Bool As Boolean = False
+        Dim bExists As Boolean = False
         Try
             Dim de As DirectoryEntry = Domain.GetCurrentDomain.GetDirectoryEntry()
             ' Escapes LDAP filter metacharacters, with the backslash first so the backslashes
@@ -81,11 +81,11 @@ Public Class csNames
             ' reports False. Any other failure, such as no reachable domain, also counts as not
             ' existing.
             de = Suche.FindOne().GetDirectoryEntry
-            Bool = True
+            bExists = True
         Catch ex As Exception
-            Bool = False
+            bExists = False
         End Try
-        Return Bool
+        Return bExists
     End Function
 End Class
 

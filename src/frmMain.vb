@@ -50,12 +50,12 @@ Public Class frmMain
         homeMta = ""
         homeMdb = ""
 
-        Dim mbmtFlags As String, rcptDisplayType As String, mbmtDetails As Object
-        Dim mbmtVersion As Object
-        mbmtVersion = Nothing
-        mbmtFlags = ""
+        Dim mobileMailboxFlags As String, rcptDisplayType As String, rcptTypeDetails As Object
+        Dim exchVersion As Object
+        exchVersion = Nothing
+        mobileMailboxFlags = ""
         rcptDisplayType = ""
-        mbmtDetails = Nothing
+        rcptTypeDetails = Nothing
         Dim myLegacyExchangeDn As String = ""
         Dim mySmtpAddress As String = ""
 
@@ -97,22 +97,22 @@ Public Class frmMain
             homeMta = deUser.Properties("homeMTA").Value
             homeMdb = deUser.Properties("homeMDB").Value
 
-            mbmtVersion = Nothing
-            mbmtFlags = ""
+            exchVersion = Nothing
+            mobileMailboxFlags = ""
             rcptDisplayType = ""
-            mbmtDetails = Nothing
+            rcptTypeDetails = Nothing
             myLegacyExchangeDn = ""
             mySmtpAddress = ""
 
             ' Each optional attribute is read in its own Try, so a failed read leaves the empty
             ' default and the other reads still run.
             Try
-                mbmtVersion = deUser.Properties("msExchVersion").Value
+                exchVersion = deUser.Properties("msExchVersion").Value
             Catch ex As Exception
             End Try
 
             Try
-                mbmtFlags = deUser.Properties("msExchMobileMailboxFlags").Value
+                mobileMailboxFlags = deUser.Properties("msExchMobileMailboxFlags").Value
             Catch ex As Exception
             End Try
             Try
@@ -120,7 +120,7 @@ Public Class frmMain
             Catch ex As Exception
             End Try
             Try
-                mbmtDetails = deUser.Properties("msExchRecipientTypeDetails").Value
+                rcptTypeDetails = deUser.Properties("msExchRecipientTypeDetails").Value
             Catch ex As Exception
             End Try
 
@@ -278,20 +278,20 @@ Public Class frmMain
                             ' The path is kept before Dispose. Each remaining Exchange attribute
                             ' is then written through its own entry and Try, so a rejected or
                             ' empty value neither blocks the others nor marks the user as failed.
-                            Dim mbmtPath As String = myDE.Path
+                            Dim myDEPath As String = myDE.Path
 
                             myDE.Dispose()
 
                             Try
-                                Dim emsmFlagsDE As New DirectoryEntry(mbmtPath)
-                                emsmFlagsDE.Properties("msExchMobileMailboxFlags").Value = mbmtFlags
-                                emsmFlagsDE.CommitChanges()
-                                emsmFlagsDE.Dispose()
+                                Dim mobileMailboxFlagsDE As New DirectoryEntry(myDEPath)
+                                mobileMailboxFlagsDE.Properties("msExchMobileMailboxFlags").Value = mobileMailboxFlags
+                                mobileMailboxFlagsDE.CommitChanges()
+                                mobileMailboxFlagsDE.Dispose()
                             Catch ex As Exception
                             End Try
 
                             Try
-                                Dim rcptDisplayTypeDE As New DirectoryEntry(mbmtPath)
+                                Dim rcptDisplayTypeDE As New DirectoryEntry(myDEPath)
                                 rcptDisplayTypeDE.Properties("msExchRecipientDisplayType").Value = rcptDisplayType
                                 rcptDisplayTypeDE.CommitChanges()
                                 rcptDisplayTypeDE.Dispose()
@@ -299,17 +299,17 @@ Public Class frmMain
                             End Try
 
                             Try
-                                Dim mbmtDetailsDE As New DirectoryEntry(mbmtPath)
-                                mbmtDetailsDE.Properties("msExchRecipientTypeDetails").Value = mbmtDetails
-                                mbmtDetailsDE.CommitChanges()
-                                mbmtDetailsDE.Dispose()
+                                Dim rcptTypeDetailsDE As New DirectoryEntry(myDEPath)
+                                rcptTypeDetailsDE.Properties("msExchRecipientTypeDetails").Value = rcptTypeDetails
+                                rcptTypeDetailsDE.CommitChanges()
+                                rcptTypeDetailsDE.Dispose()
                             Catch ex As Exception
                             End Try
                             Try
-                                Dim mbmtVersionDE As New DirectoryEntry(mbmtPath)
-                                mbmtVersionDE.Properties("msExchVersion").Value = mbmtVersion
-                                mbmtVersionDE.CommitChanges()
-                                mbmtVersionDE.Dispose()
+                                Dim exchVersionDE As New DirectoryEntry(myDEPath)
+                                exchVersionDE.Properties("msExchVersion").Value = exchVersion
+                                exchVersionDE.CommitChanges()
+                                exchVersionDE.Dispose()
                             Catch ex As Exception
                             End Try
 
@@ -620,19 +620,19 @@ Public Class frmMain
 
                                     myDE.CommitChanges()
 
-                                    Dim mbmtPath As String = myDE.Path
+                                    Dim myDEPath As String = myDE.Path
                                     myDE.Dispose()
 
                                     Try
-                                        Dim emsmFlagsDE As New DirectoryEntry(mbmtPath)
-                                        emsmFlagsDE.Properties("msExchMobileMailboxFlags").Value = mbmtFlags
-                                        emsmFlagsDE.CommitChanges()
-                                        emsmFlagsDE.Dispose()
+                                        Dim mobileMailboxFlagsDE As New DirectoryEntry(myDEPath)
+                                        mobileMailboxFlagsDE.Properties("msExchMobileMailboxFlags").Value = mobileMailboxFlags
+                                        mobileMailboxFlagsDE.CommitChanges()
+                                        mobileMailboxFlagsDE.Dispose()
                                     Catch ex As Exception
                                     End Try
 
                                     Try
-                                        Dim rcptDisplayTypeDE As New DirectoryEntry(mbmtPath)
+                                        Dim rcptDisplayTypeDE As New DirectoryEntry(myDEPath)
                                         rcptDisplayTypeDE.Properties("msExchRecipientDisplayType").Value = rcptDisplayType
                                         rcptDisplayTypeDE.CommitChanges()
                                         rcptDisplayTypeDE.Dispose()
@@ -640,17 +640,17 @@ Public Class frmMain
                                     End Try
 
                                     Try
-                                        Dim mbmtDetailsDE As New DirectoryEntry(mbmtPath)
-                                        mbmtDetailsDE.Properties("msExchRecipientTypeDetails").Value = mbmtDetails
-                                        mbmtDetailsDE.CommitChanges()
-                                        mbmtDetailsDE.Dispose()
+                                        Dim rcptTypeDetailsDE As New DirectoryEntry(myDEPath)
+                                        rcptTypeDetailsDE.Properties("msExchRecipientTypeDetails").Value = rcptTypeDetails
+                                        rcptTypeDetailsDE.CommitChanges()
+                                        rcptTypeDetailsDE.Dispose()
                                     Catch ex As Exception
                                     End Try
                                     Try
-                                        Dim mbmtVersionDE As New DirectoryEntry(mbmtPath)
-                                        mbmtVersionDE.Properties("msExchVersion").Value = mbmtVersion
-                                        mbmtVersionDE.CommitChanges()
-                                        mbmtVersionDE.Dispose()
+                                        Dim exchVersionDE As New DirectoryEntry(myDEPath)
+                                        exchVersionDE.Properties("msExchVersion").Value = exchVersion
+                                        exchVersionDE.CommitChanges()
+                                        exchVersionDE.Dispose()
                                     Catch ex As Exception
                                     End Try
 
@@ -750,14 +750,14 @@ Public Class frmMain
     ''' month. With a 30-day month followed by a 31-day month that is 30 + 31 - 1 = 60 appointments.
     ''' </summary>
     Private Sub _createFBforUser(ByVal deUser As System.DirectoryServices.DirectoryEntry)
-        Dim myString As String
-        myString = deUser.Properties("msExchHomeServerName").Value.ToString()
+        Dim myServerName As String
+        myServerName = deUser.Properties("msExchHomeServerName").Value.ToString()
         ' Server name is the part after the last "=": ".../cn=Servers/cn=EX01" gives "EX01".
-        myString = myString.Split("=")(myString.Split("=").Length - 1)
+        myServerName = myServerName.Split("=")(myServerName.Split("=").Length - 1)
 
         Dim mySession As New RDOSession()
 
-        mySession.LogonExchangeMailbox(deUser.Properties("mailnickname").Value.ToString, myString)
+        mySession.LogonExchangeMailbox(deUser.Properties("mailnickname").Value.ToString, myServerName)
 
         Dim tmpDateStart As New DateTime(Now.Year, Now.Month, 1, 13, 0, 0, DateTimeKind.Local)
 
@@ -793,14 +793,14 @@ Public Class frmMain
                 tmpBusy = 4
             End If
 
-            Dim tmpString As Date = tmpDateStart.AddDays(countStart)
+            Dim tmpStartTime As Date = tmpDateStart.AddDays(countStart)
             ' The hour offset 1-4 follows the status, so starts fall at 14:00, 15:00, 16:00 or
             ' 17:00 on top of the 13:00 base.
-            tmpString = tmpString.AddHours(tmpBusy)
+            tmpStartTime = tmpStartTime.AddHours(tmpBusy)
 
             Dim tmpText As String
             tmpText = "Meeting with " & myNames._GetRandomPerson.ToString
-            frmStatus.txtStatus.AppendText(vbCrLf & "Creating Appointment for " & deUser.Properties("name").Value.ToString & ": " & tmpString.ToString & ", " & tmpText)
+            frmStatus.txtStatus.AppendText(vbCrLf & "Creating Appointment for " & deUser.Properties("name").Value.ToString & ": " & tmpStartTime.ToString & ", " & tmpText)
             My.Application.DoEvents()
 
 
@@ -812,7 +812,7 @@ Public Class frmMain
                 .Subject = tmpText
                 .Body = "This Appointment has been auto generated for any testing purpose."
                 .Duration = 60
-                .Start = tmpString
+                .Start = tmpStartTime
                 .BusyStatus = tmpBusyStatus
                 .Save()
             End With
