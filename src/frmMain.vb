@@ -598,7 +598,7 @@ Public Class frmMain
 
                                     Try
 
-                                        ' This value is replaced at 562 whenever writing the
+                                        ' This value is replaced below whenever writing the
                                         ' copied display type succeeds.
                                         myDE.Properties("msExchRecipientDisplayType").Value = 3
                                         myDE.CommitChanges()
